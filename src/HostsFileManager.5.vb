@@ -1,0 +1,53 @@
+Imports System.Xml
+
+Partial Module HostsFileManager
+
+    ''' <summary>
+    ''' Each node fills the next slot, and the count then becomes the last index. Example: 3 nodes
+    ''' give 3, then 2, for an array of length 3. No nodes leave one empty slot. A node missing a
+    ''' child throws, and ClearBuffer's Catch swallows it.
+    ''' </summary>
+    Private Sub ReadArdata()
+
+        ' Datei Pcap_New_Komplett.xml lesen 
+        If IO.File.Exists(pcap_file) = True Then
+
+            My.Computer.FileSystem.ReadAllText(pcap_file)
+            Dim xmlorEx As New XmlDocument
+            ' Without a resolver, no external DTDs or entities are fetched while loading.
+            xmlorEx.XmlResolver = Nothing
+            xmlorEx.Load(pcap_file)
+
+            ' Knoten auswählen 
+            Dim elemlist As XmlNodeList = xmlorEx.DocumentElement.SelectNodes(ELEMENTSARDATA)
+
+            For Each k As XmlNode In elemlist
+                With ardata_file(ardataindex)
+                    .State = k.SelectSingleNode(TIMESTAMP).InnerText
+                    .Ip = k.SelectSingleNode(IP).InnerText
+                    .IpValue = ConvertIPtoInt(.Ip)
+                    .Mac = k.SelectSingleNode(MAC).InnerText
+                    .HostName = k.SelectSingleNode(NAME).InnerText
+                    .Comment = k.SelectSingleNode(DESCR).InnerText
+                    .LastSeen = k.SelectSingleNode(ADDED).InnerText
+                    .Kind = k.SelectSingleNode(STATUS).InnerText
+                End With
+                ardataindex += 1
+            Next
+
+            If ardataindex > 0 Then
+                ardataindex -= 1
+            End If
+
+        Else
+            ' keine Datei vorhanden 
+            arguments.ResolveNames = True
+            ardataindex = 0
+        End If
+
+        ' Array auf die gelesenen Einträge kürzen
+        ReDim Preserve ardata_file(ardataindex)
+
+    End Sub
+
+End Module
