@@ -4,8 +4,8 @@ Partial Module HostsFileManager
 
     ''' <summary>
     ''' Each node fills the next slot, and the count then becomes the last index. Example: 3 nodes
-    ''' give 3, then 2, for an array of length 3. No nodes leave one empty slot. A node missing a
-    ''' child throws, and ClearBuffer's Catch swallows it.
+    ''' give 3, then 2, for an array of length 3. No nodes, or no file, give -1 and an empty
+    ''' array. A node missing a child throws, and ClearBuffer's Catch swallows it.
     ''' </summary>
     Private Sub ReadArdata()
 
@@ -35,14 +35,12 @@ Partial Module HostsFileManager
                 ardataindex += 1
             Next
 
-            If ardataindex > 0 Then
-                ardataindex -= 1
-            End If
+            ardataindex -= 1
 
         Else
             ' keine Datei vorhanden 
             arguments.ResolveNames = True
-            ardataindex = 0
+            ardataindex = -1
         End If
 
         ' Array auf die gelesenen Einträge kürzen

@@ -32,7 +32,50 @@ Partial Module HostsFileManager
     ''' 80 characters covers the widest column (64 for the description), because CutFill cuts the
     ''' divider to each column's width.
     ''' </summary>
-    Private divider As String = StrDup(80, Chr(9552))
+    Private divider As String = StrDup(80, ChrW(9552))
+
+    ' Elemente der Datendatei
+    Private Const ELEM_ROOT As String = "Devices"
+    Private Const ELEM_PCAP As String = "Device"
+    Private Const ELEMENTSARDATA As String = ELEM_PCAP
+    Private Const TIMESTAMP As String = "State"
+    Private Const ARDATA As String = "Found"
+    Private Const STATUS As String = "Type"
+    Private Const IP As String = "IP"
+    Private Const MAC As String = "MAC"
+    Private Const NAME As String = "HostName"
+    Private Const DESCR As String = "Description"
+    Private Const ADDED As String = "LastSeen"
+    Private Const [NOTHING] As String = ""
+
+    ' Tabellen
+    Private Const Company As String = "IP address"
+    Private Const DayTime As String = "Last IP"
+    Private Const DIVIDERMINI As String = "Type"
+
+    ' Arten und Typen aus arp -a
+    Private Const NETWORKCARD As String = "dynamic"
+    Private Const NETWORKCARD2 As String = "static"
+    Private Const DYNAMIC As String = "dynamic"
+    Private Const [STATIC] As String = "static"
+
+    ' WMI
+    Private Const ARP_ENTRY As String = "Win32_NetworkAdapterConfiguration"
+    Private Const ARPENTRYVALID As String = "IPEnabled"
+    Private Const ARPENTRYIPADDRESS As String = "IPAddress"
+    Private Const ARPENTRYMACADDRESS As String = "MACAddress"
+
+    ' GetCompany
+    Private Const UNICAST As String = ".255"
+    Private Const VENDORPREFIX As String = "Broadcast "
+    Private Const VENDORUNKNOWN As String = "Multicast "
+    Private Const VENDORCOMPANY As String = "224.0.0.1 All hosts" & vbCrLf & "224.0.0.22 IGMP" & vbCrLf & "224.0.0.251 mDNS" & vbCrLf & "224.0.0.252 LLMNR" & vbCrLf & "239.255.255.250 SSDP"
+
+    ' EmptyLines / EmptyOrder
+    Private Const CONNECTED As String = "02:"
+    Private Const EMPTY As String = " (linked)"
+    Private Const CONNECTEDSik As String = "169.254."
+    Private Const EMPTYSik As String = " (APIPA)"
 
     <STAThread>
     Sub Main()
