@@ -5,7 +5,7 @@ Partial Module HostsFileManager
     Private Sub Ping()
 
         ' Bekannte Geräte anpingen
-        If arguments.SkipDiscovery = False AndAlso ardataindex <> 0 Then
+        If arguments.SkipDiscovery = False AndAlso ardataindex >= 0 Then
 
             If arguments.ShowOutput = True Then
                 Console.ForegroundColor = ConsoleColor.White
