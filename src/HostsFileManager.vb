@@ -586,11 +586,10 @@ Partial Module HostsFileManager
                 output.Append(err.ReadToEnd)
             End Using
 
-            ' After splitting on CR, every line but the first starts with LF. The dynamic filter
-            ' includes that LF, while the static filter matches anywhere in a line. Dynamic rows
-            ' come before static ones.
+            ' After splitting on CR, every line but the first starts with LF. Both filters match
+            ' anywhere in a line. Dynamic rows come before static ones.
             Dim temp As String() = output.ToString.Split(CChar(vbCr))
-            Dim temp_dynamic As String() = Filter(temp, CStr(vbLf) & DYNAMIC, True, CompareMethod.Text)
+            Dim temp_dynamic As String() = Filter(temp, DYNAMIC, True, CompareMethod.Text)
             Dim temp_static As String() = Filter(temp, [STATIC], True, CompareMethod.Text)
             Dim temp2 As String() = temp_dynamic.Concat(temp_static).ToArray
 
