@@ -1,0 +1,105 @@
+''' <summary>
+''' Two network namespaces of the test's own, joined by veth: the program runs in the first
+''' (10.77.0.1), the test device answers pings in the second (10.77.0.2). The first also holds
+''' permanent ARP entries for the subnet's broadcast and for mDNS, and a hosts file that names the
+''' device. Each instance has its own data folder.
+''' </summary>
+Friend NotInheritable Class TestNetwork
+    Implements IDisposable
+
+    Friend Const DeviceMac As String = "52:54:00:12:34:56"
+    Friend Const HostMac As String = "52:54:00:00:00:01"
+
+    Private Shared counter As Integer
+    Private ReadOnly hostSpace As String
+    Private ReadOnly deviceSpace As String
+    Private ReadOnly config As String = IO.Directory.CreateTempSubdirectory("hfm").FullName
+
+    Friend Sub New()
+        Dim id As String = "hfm" & Environment.ProcessId & "-" & Threading.Interlocked.Increment(counter)
+        hostSpace = id & "a"
+        deviceSpace = id & "b"
+        IO.Directory.CreateDirectory("/etc/netns/" & hostSpace)
+        IO.File.WriteAllText("/etc/netns/" & hostSpace & "/hosts", "127.0.0.1 localhost" & vbLf & "10.77.0.2 printer.test" & vbLf)
+        IO.File.WriteAllText("/etc/netns/" & hostSpace & "/resolv.conf", "nameserver 127.0.0.1" & vbLf)
+        For Each setting In {"netns add " & hostSpace, "netns add " & deviceSpace,
+                             "link add va netns " & hostSpace & " address " & HostMac & " type veth peer name vb netns " & deviceSpace & " address " & DeviceMac,
+                             "-n " & hostSpace & " addr add 10.77.0.1/24 dev va", "-n " & deviceSpace & " addr add 10.77.0.2/24 dev vb",
+                             "-n " & hostSpace & " link set lo up", "-n " & hostSpace & " link set va up", "-n " & deviceSpace & " link set vb up",
+                             "-n " & hostSpace & " neigh add 10.77.0.255 lladdr ff:ff:ff:ff:ff:ff dev va nud permanent",
+                             "-n " & hostSpace & " neigh add 224.0.0.251 lladdr 01:00:5e:00:00:fb dev va nud permanent"}
+            Start("ip", setting)
+        Next
+    End Sub
+
+    Friend ReadOnly Property DataFile As String
+        Get
+            Return config & "/HostsFileManager/Pcap_New_Komplett.xml"
+        End Get
+    End Property
+
+    Friend ReadOnly Property BackupFile As String
+        Get
+            Return config & "/HostsFileManager/Pcap_New_Backup.xml"
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Runs the program in the first namespace as the README starts it and returns what it printed.
+    ''' </summary>
+    Friend Function Run(ByVal arguments As String) As String
+        Dim root As String = AppContext.BaseDirectory
+        Do Until IO.Directory.Exists(root & "/stubs")
+            root = IO.Path.GetDirectoryName(root.TrimEnd("/"c))
+        Loop
+        Dim configuration As String = New IO.DirectoryInfo(AppContext.BaseDirectory).Parent.Name
+        Dim exe As String = root & "/src/bin/" & configuration & "/net48/HostsFileManager.exe"
+        Return Start("ip", "netns exec " & hostSpace & " mono " & exe & " " & arguments, root & "/stubs")
+    End Function
+
+    Friend Function ArpTable() As String
+        Return Start("ip", "netns exec " & hostSpace & " cat /proc/net/arp")
+    End Function
+
+    Friend Sub Save(ByVal ParamArray devices As XElement())
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(DataFile))
+        Call New XElement("Devices", devices).Save(DataFile)
+    End Sub
+
+    Friend Function Saved() As List(Of XElement)
+        Return XElement.Load(DataFile).Elements("Device").ToList()
+    End Function
+
+    Friend Shared Function Device(ByVal ip As String, ByVal mac As String, ByVal hostName As String, ByVal description As String, ByVal lastSeen As String) As XElement
+        Return <Device><State>State</State><Type>dynamic</Type><IP><%= ip %></IP><MAC><%= mac %></MAC>
+                   <HostName><%= hostName %></HostName><Description><%= description %></Description><LastSeen><%= lastSeen %></LastSeen></Device>
+    End Function
+
+    ''' <summary>
+    ''' Waits for the command, checks that it ended without an error and returns what it printed.
+    ''' With stubs, the command gets the data folder and the start environment of the README.
+    ''' </summary>
+    Private Function Start(ByVal file As String, ByVal arguments As String, Optional ByVal stubs As String = Nothing) As String
+        Dim info As New ProcessStartInfo(file, arguments) With {.RedirectStandardOutput = True, .RedirectStandardInput = True}
+        If stubs IsNot Nothing Then
+            info.Environment("XDG_CONFIG_HOME") = config
+            info.Environment("MONO_IOMAP") = "all"
+            info.Environment("PATH") = stubs & ":" & info.Environment("PATH")
+        End If
+        Using proc As Process = Process.Start(info)
+            proc.StandardInput.Close()
+            Dim output As String = proc.StandardOutput.ReadToEnd()
+            Assert.True(proc.WaitForExit(60000), file & " " & arguments)
+            Assert.True(proc.ExitCode = 0, file & " " & arguments & " exited with " & proc.ExitCode & ":" & vbLf & output)
+            Return output
+        End Using
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Start("ip", "netns del " & hostSpace)
+        Start("ip", "netns del " & deviceSpace)
+        IO.Directory.Delete("/etc/netns/" & hostSpace, True)
+        IO.Directory.Delete(config, True)
+    End Sub
+
+End Class
