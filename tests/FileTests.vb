@@ -3,19 +3,18 @@
 ''' </summary>
 Public Class FileTests
 
-    Private Shared ReadOnly Laptop As XElement = TestNetwork.Device("10.77.0.9", "AA:00:00:00:00:09", "laptop", "Old laptop", "02.01.2026 10:00:00")
     Private Shared ReadOnly Phone As XElement = TestNetwork.Device("10.77.0.8", "AA:00:00:00:00:08", "phone", "Phone", "03.01.2026 10:00:00")
 
     <Fact>
     Public Sub BackupRestoreAndDeleteFileWorkOnTheDataFile()
         Using net As New TestNetwork
-            net.Save(Laptop)
+            net.Save(TestNetwork.Laptop)
             Assert.Contains("copied to", net.Run("/BACKUP /NOPING"))
-            Assert.Equal(Laptop.ToString(), XElement.Load(net.BackupFile).<Device>.Single().ToString())
+            Assert.Equal(TestNetwork.Laptop.ToString(), XElement.Load(net.BackupFile).<Device>.Single().ToString())
 
             net.Save(Phone)
             net.Run("/RESTORE /SILENT /NOPING")
-            Assert.Equal(Laptop.ToString(), net.Saved().Last().ToString())
+            Assert.Equal(TestNetwork.Laptop.ToString(), net.Saved().Last().ToString())
 
             net.Run("/DELETEFILE /SILENT /NOPING")
             Assert.Equal({"10.77.0.1", "10.77.0.255", "224.0.0.251"}, net.Saved().Select(Function(d) d.<IP>.Value).Order())
@@ -25,11 +24,11 @@ Public Class FileTests
     <Fact>
     Public Sub TestOpensTheDataFileAndTheRunGoesOn()
         Using net As New TestNetwork
-            net.Save(Laptop)
+            net.Save(TestNetwork.Laptop)
             Dim output As String = net.Run("/TEST /NOPING")
             Assert.Contains("Pcap_New_Komplett.xml gestartet...", output)
             Assert.Contains("10.77.0.9 ", output.Substring(output.IndexOf("Missing")))
-            Assert.Equal(Laptop.ToString(), net.Saved().Last().ToString())
+            Assert.Equal(TestNetwork.Laptop.ToString(), net.Saved().Last().ToString())
         End Using
     End Sub
 

@@ -7,7 +7,6 @@ Imports System.Text.RegularExpressions
 Public Class ScanTests
 
     Private Shared ReadOnly Printer As XElement = TestNetwork.Device("10.77.0.2", TestNetwork.DeviceMac, "old-name", "Printer", "01.01.2026 10:00:00")
-    Private Shared ReadOnly Laptop As XElement = TestNetwork.Device("10.77.0.9", "AA:00:00:00:00:09", "laptop", "Old laptop", "02.01.2026 10:00:00")
 
     ''' <summary>
     ''' The rows of the table under the given title: the lines between its divider and the next
@@ -24,7 +23,7 @@ Public Class ScanTests
     <Fact>
     Public Sub APlainRunShowsAndSavesTheFoundAndTheMissingDevices()
         Using net As New TestNetwork
-            net.Save(Laptop, Printer)
+            net.Save(TestNetwork.Laptop, Printer)
             Dim output As String = net.Run("")
 
             Assert.Equal({"10.77.0.1 dynamic " & TestNetwork.HostMac & " " & System.Net.Dns.GetHostName(),
@@ -38,7 +37,7 @@ Public Class ScanTests
             Dim found As XElement = saved.Single(Function(d) d.<MAC>.Value = TestNetwork.DeviceMac)
             Assert.Equal("Printer", found.<Description>.Value)
             Assert.Equal(Now.ToString("dd.MM.yyyy"), found.<LastSeen>.Value.Substring(0, 10))
-            Assert.Equal(Laptop.ToString(), saved(4).ToString())
+            Assert.Equal(TestNetwork.Laptop.ToString(), saved(4).ToString())
         End Using
     End Sub
 
@@ -76,7 +75,7 @@ Public Class ScanTests
     <Fact>
     Public Sub TheFiltersHideWhatTheyName()
         Using net As New TestNetwork
-            net.Save(Laptop)
+            net.Save(TestNetwork.Laptop)
             Dim output As String = net.Run("/NOPING /NOWRITEDYNAMIC")
             Assert.Equal({"10.77.0.255", "224.0.0.251"}, Rows(output, "Added").Select(Function(row) row.Split(" "c)(0)))
             Assert.Empty(Rows(output, "Missing"))
@@ -92,19 +91,19 @@ Public Class ScanTests
     <Fact>
     Public Sub FiltersThatExcludeEachOtherStopTheRun()
         Using net As New TestNetwork
-            net.Save(Laptop)
+            net.Save(TestNetwork.Laptop)
             Dim output As String = net.Run("/NOPING /NOWRITEDYNAMIC /NOWRITESTATIC")
             Assert.Contains("/nowritedynamic /nowritestatic schließen sich aus!", output)
             Assert.Null(Rows(output, "Added"))
             Assert.Contains("/nowriteunresolved /nowritefixed schließen sich aus!", net.Run("/NOPING /NOWRITEUNRESOLVED /NOWRITEFIXED"))
-            Assert.Equal(Laptop.ToString(), Assert.Single(net.Saved()).ToString())
+            Assert.Equal(TestNetwork.Laptop.ToString(), Assert.Single(net.Saved()).ToString())
         End Using
     End Sub
 
     <Fact>
     Public Sub SilentPrintsNothingAndSaves()
         Using net As New TestNetwork
-            net.Save(Laptop)
+            net.Save(TestNetwork.Laptop)
             Assert.Equal("", net.Run("/SILENT /NOPING"))
             Assert.Equal(4, net.Saved().Count)
         End Using

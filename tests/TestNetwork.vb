@@ -10,6 +10,11 @@ Friend NotInheritable Class TestNetwork
     Friend Const DeviceMac As String = "52:54:00:12:34:56"
     Friend Const HostMac As String = "52:54:00:00:00:01"
 
+    ''' <summary>
+    ''' A saved device that is not in the network.
+    ''' </summary>
+    Friend Shared ReadOnly Laptop As XElement = Device("10.77.0.9", "AA:00:00:00:00:09", "laptop", "Old laptop", "02.01.2026 10:00:00")
+
     Private Shared counter As Integer
     Private ReadOnly hostSpace As String
     Private ReadOnly deviceSpace As String
@@ -63,7 +68,7 @@ Friend NotInheritable Class TestNetwork
 
     Friend Sub Save(ByVal ParamArray devices As XElement())
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(DataFile))
-        Call New XElement("Devices", devices).Save(DataFile)
+        Call New XElement("Devices", devices.Select(Function(d) New XElement(d))).Save(DataFile)
     End Sub
 
     Friend Function Saved() As List(Of XElement)
