@@ -31,8 +31,7 @@ Public Class EditTests
     <Fact>
     Public Sub RemRemovesTheDevice()
         Using net As New TestNetwork
-            net.Save(TestNetwork.Device("10.77.0.9", "AA:00:00:00:00:09", "laptop", "Old laptop", "02.01.2026 10:00:00"),
-                     TestNetwork.Device("10.77.0.2", TestNetwork.DeviceMac, "printer", "Printer", "01.01.2026 10:00:00"))
+            net.Save(TestNetwork.Laptop, TestNetwork.Printer)
             Assert.Contains("Mac successfully deleted", net.Run("/REM aa:00:00:00:00:09"))
             Assert.Equal(TestNetwork.DeviceMac, Assert.Single(net.Saved()).<MAC>.Value)
         End Using
@@ -41,7 +40,7 @@ Public Class EditTests
     <Fact>
     Public Sub MalformedOrUnknownMacsLeaveTheFileAsItWas()
         Using net As New TestNetwork
-            net.Save(TestNetwork.Device("10.77.0.2", TestNetwork.DeviceMac, "printer", "Printer", "01.01.2026 10:00:00"))
+            net.Save(TestNetwork.Printer)
             Dim before As String = XElement.Load(net.DataFile).ToString()
 
             Assert.Contains("No valid arguments. Use command: /add", net.Run("/ADD aa:bb:cc Printer"))

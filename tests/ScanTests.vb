@@ -6,7 +6,6 @@ Imports System.Text.RegularExpressions
 ''' </summary>
 Public Class ScanTests
 
-    Private Shared ReadOnly Printer As XElement = TestNetwork.Device("10.77.0.2", TestNetwork.DeviceMac, "old-name", "Printer", "01.01.2026 10:00:00")
 
     ''' <summary>
     ''' The rows of the table under the given title: the lines between its divider and the next
@@ -23,7 +22,7 @@ Public Class ScanTests
     <Fact>
     Public Sub APlainRunShowsAndSavesTheFoundAndTheMissingDevices()
         Using net As New TestNetwork
-            net.Save(TestNetwork.Laptop, Printer)
+            net.Save(TestNetwork.Laptop, TestNetwork.Printer)
             Dim output As String = net.Run("")
 
             Assert.Equal({"10.77.0.1 dynamic " & TestNetwork.HostMac & " " & System.Net.Dns.GetHostName(),
@@ -44,7 +43,7 @@ Public Class ScanTests
     <Fact>
     Public Sub AKnownDeviceKeepsItsSavedNameUnlessResolveIp()
         Using net As New TestNetwork
-            net.Save(Printer)
+            net.Save(TestNetwork.Printer)
             Assert.Contains("10.77.0.2 dynamic " & TestNetwork.DeviceMac & " old-name Printer", Rows(net.Run(""), "Added"))
             Assert.Contains("10.77.0.2 dynamic " & TestNetwork.DeviceMac & " printer.test Printer", Rows(net.Run("/RESOLVEIP"), "Added"))
             Assert.Equal("printer.test", net.Saved().Single(Function(d) d.<MAC>.Value = TestNetwork.DeviceMac).<HostName>.Value)
@@ -54,7 +53,7 @@ Public Class ScanTests
     <Fact>
     Public Sub NoPingSendsNoPing()
         Using net As New TestNetwork
-            net.Save(Printer)
+            net.Save(TestNetwork.Printer)
             Assert.Equal({"10.77.0.2 dynamic " & TestNetwork.DeviceMac & " old-name Printer 01.01.2026 10:00:00"}, Rows(net.Run("/NOPING"), "Missing"))
             Assert.DoesNotContain("10.77.0.2 ", net.ArpTable())
         End Using

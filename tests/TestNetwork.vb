@@ -15,6 +15,11 @@ Friend NotInheritable Class TestNetwork
     ''' </summary>
     Friend Shared ReadOnly Laptop As XElement = Device("10.77.0.9", "AA:00:00:00:00:09", "laptop", "Old laptop", "02.01.2026 10:00:00")
 
+    ''' <summary>
+    ''' The saved test device, under a host name that its hosts file does not give it.
+    ''' </summary>
+    Friend Shared ReadOnly Printer As XElement = Device("10.77.0.2", DeviceMac, "old-name", "Printer", "01.01.2026 10:00:00")
+
     Private Shared counter As Integer
     Private ReadOnly hostSpace As String
     Private ReadOnly deviceSpace As String
