@@ -567,7 +567,7 @@ Partial Module HostsFileManager
         ' liest die Arp-Einträge aus dem Netzwerk ein 
         Try
 
-            ' The output is read only after arp has exited.
+            ' The output is read before waiting, so arp never blocks on a full pipe.
             Dim ps As New Diagnostics.ProcessStartInfo("cmd.exe", "/C Arp -a") With {
                         .RedirectStandardOutput = True,
                         .UseShellExecute = False,
@@ -580,10 +580,10 @@ Partial Module HostsFileManager
                 proc.StartInfo = ps
                 proc.Start()
                 Dim err As IO.StreamReader = proc.StandardOutput
+                output.Append(err.ReadToEnd)
                 While proc.HasExited = False
                     Threading.Thread.Sleep(100)
                 End While
-                output.Append(err.ReadToEnd)
             End Using
 
             ' After splitting on CR, every line but the first starts with LF. Both filters match

@@ -41,6 +41,14 @@ Public Class ScanTests
     End Sub
 
     <Fact>
+    Public Sub AnArpTableLargerThanAPipeIsReadWhole()
+        Using net As New TestNetwork
+            net.AddArpEntries(1500, "02:00:00:00:00:01")
+            Assert.Single(Rows(net.Run("/NOPING"), "Added"), Function(row) row.Contains(" static 02:00:00:00:00:01"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AKnownDeviceKeepsItsSavedNameUnlessResolveIp()
         Using net As New TestNetwork
             net.Save(TestNetwork.Printer)

@@ -58,13 +58,35 @@ Friend NotInheritable Class TestNetwork
     ''' Runs the program in the first namespace as the README starts it and returns what it printed.
     ''' </summary>
     Friend Function Run(ByVal arguments As String) As String
-        Dim root As String = AppContext.BaseDirectory
-        Do Until IO.Directory.Exists(root & "/stubs")
-            root = IO.Path.GetDirectoryName(root.TrimEnd("/"c))
+        Return Start("ip", Command(arguments), Root() & "/stubs")
+    End Function
+
+    ''' <summary>
+    ''' Adds permanent ARP entries 10.78.x.y in the first namespace, all for one MAC as behind a
+    ''' proxy ARP router.
+    ''' </summary>
+    Friend Sub AddArpEntries(ByVal count As Integer, ByVal mac As String)
+        Dim batch As String = config & "/neighbours"
+        IO.File.WriteAllLines(batch, Enumerable.Range(0, count).Select(Function(i) "neigh add 10.78." & (i \ 250) & "." & (i Mod 250 + 1) & " lladdr " & mac & " dev va nud permanent"))
+        Start("ip", "-n " & hostSpace & " -batch " & batch)
+    End Sub
+
+    ''' <summary>
+    ''' The ip arguments that start the built program in the first namespace.
+    ''' </summary>
+    Private Function Command(ByVal arguments As String) As String
+        Return "netns exec " & hostSpace & " mono " & Root() & "/src/bin/" & New IO.DirectoryInfo(AppContext.BaseDirectory).Parent.Name & "/net48/HostsFileManager.exe " & arguments
+    End Function
+
+    ''' <summary>
+    ''' The checkout: the first folder above the tests' output that holds stubs/.
+    ''' </summary>
+    Private Shared Function Root() As String
+        Dim folder As String = AppContext.BaseDirectory
+        Do Until IO.Directory.Exists(folder & "/stubs")
+            folder = IO.Path.GetDirectoryName(folder.TrimEnd("/"c))
         Loop
-        Dim configuration As String = New IO.DirectoryInfo(AppContext.BaseDirectory).Parent.Name
-        Dim exe As String = root & "/src/bin/" & configuration & "/net48/HostsFileManager.exe"
-        Return Start("ip", "netns exec " & hostSpace & " mono " & exe & " " & arguments, root & "/stubs")
+        Return folder
     End Function
 
     Friend Function ArpTable() As String
@@ -98,10 +120,12 @@ Friend NotInheritable Class TestNetwork
         End If
         Using proc As Process = Process.Start(info)
             proc.StandardInput.Close()
-            Dim output As String = proc.StandardOutput.ReadToEnd()
-            Assert.True(proc.WaitForExit(60000), file & " " & arguments)
-            Assert.True(proc.ExitCode = 0, file & " " & arguments & " exited with " & proc.ExitCode & ":" & vbLf & output)
-            Return output
+            Dim output As Task(Of String) = proc.StandardOutput.ReadToEndAsync()
+            Dim exited As Boolean = proc.WaitForExit(60000)
+            If Not exited Then proc.Kill(True)
+            Assert.True(exited, file & " " & arguments)
+            Assert.True(proc.ExitCode = 0, file & " " & arguments & " exited with " & proc.ExitCode & ":" & vbLf & output.Result)
+            Return output.Result
         End Using
     End Function
 
