@@ -134,7 +134,7 @@ Partial Module HostsFileManager
     ''' <summary>
     ''' Handles the file switches (backup, delete, restore, open) before ReadArdata, so ReadArdata
     ''' loads the result. /REM and /ADD only edit ardata_file and leave early. The outer Catch
-    ''' swallows any exception, and Main then goes on.
+    ''' prints any other exception and ends the run with exit code 1.
     ''' </summary>
     Private Sub ClearBuffer()
 
@@ -143,11 +143,14 @@ Partial Module HostsFileManager
             ' Default Werte einlesen
             oldconsolecolor = Console.ForegroundColor
 
-            ' Passt die Konsolenbreite an
-            If Console.WindowWidth < 143 Then
-                Console.SetWindowSize(143, Console.WindowHeight)
-                Console.SetCursorPosition(0, Console.CursorTop)
-            End If
+            ' Passt die Konsolenbreite an. A console that cannot be widened keeps its width.
+            Try
+                If Console.WindowWidth < 143 Then
+                    Console.SetWindowSize(143, Console.WindowHeight)
+                    Console.SetCursorPosition(0, Console.CursorTop)
+                End If
+            Catch
+            End Try
 
             ' Pfade und Dateinamen definieren
             SetPath()
@@ -441,7 +444,10 @@ Partial Module HostsFileManager
 
             End If
 
-        Catch
+        Catch ex As Exception
+            ' The saved list may not be loaded, so the run ends before Main rewrites the file.
+            Console.Error.WriteLine(ex.Message)
+            Environment.Exit(1)
         End Try
 
     End Sub
