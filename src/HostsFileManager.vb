@@ -1110,7 +1110,8 @@ Partial Module HostsFileManager
 
     Private Sub BackSpace()
 
-        ' Needs CursorLeft of at least 1; at column 0 SetCursorPosition throws.
+        ' At column 0 nothing was echoed, e.g. for an arrow key or Backspace.
+        If Console.CursorLeft = 0 Then Exit Sub
         Console.SetCursorPosition(Console.CursorLeft - 1, Console.CursorTop)
         Console.Write(" ")
         Console.SetCursorPosition(Console.CursorLeft - 1, Console.CursorTop)

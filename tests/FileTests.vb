@@ -18,6 +18,10 @@ Public Class FileTests
 
             net.Run("/DELETEFILE /SILENT /NOPING")
             Assert.Equal({"10.77.0.1", "10.77.0.255", "224.0.0.251"}, net.Saved().Select(Function(d) d.<IP>.Value).Order())
+
+            net.Save(Phone)
+            Assert.Contains("successfully deleted", net.RunInTerminal("/DELETEFILE /NOPING", "Y/N?", "BSpace", "y"))
+            Assert.DoesNotContain(net.Saved(), Function(d) d.<MAC>.Value = "AA:00:00:00:00:08")
         End Using
     End Sub
 

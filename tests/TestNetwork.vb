@@ -62,6 +62,26 @@ Friend NotInheritable Class TestNetwork
     End Function
 
     ''' <summary>
+    ''' Runs the program as Run does, but in a terminal of its own (tmux), types the keys once the
+    ''' prompt shows, and returns the screen after the run.
+    ''' </summary>
+    Friend Function RunInTerminal(ByVal arguments As String, ByVal prompt As String, ByVal ParamArray keys As String()) As String
+        Dim tmux As String = "-L " & hostSpace & " "
+        Start("tmux", tmux & "new-session -d -x 150 -y 50 ""ip " & Command(arguments) & "; tmux " & tmux & "wait-for -S done; sleep 60""", Root() & "/stubs")
+        For wait = 1 To 100
+            If Start("tmux", tmux & "capture-pane -p").Contains(prompt) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        For Each key In keys
+            Start("tmux", tmux & "send-keys " & key)
+        Next
+        Start("tmux", tmux & "wait-for done")
+        Dim screen As String = Start("tmux", tmux & "capture-pane -p")
+        Start("tmux", tmux & "kill-server")
+        Return screen
+    End Function
+
+    ''' <summary>
     ''' Adds permanent ARP entries 10.78.x.y in the first namespace, all for one MAC as behind a
     ''' proxy ARP router.
     ''' </summary>
