@@ -11,9 +11,8 @@ Partial Module HostsFileManager
     ''' </summary>
     Private Sub WriteArdata()
 
-        ' Opening the writer truncates the file at once. Encoding.ASCII writes non-ASCII
-        ' characters in descriptions as "?".
-        Dim settings As New XmlTextWriter(pcap_file, Encoding.ASCII)
+        ' Opening the writer truncates the file at once.
+        Dim settings As New XmlTextWriter(pcap_file, Encoding.UTF8)
 
         ' XML Dokument erzeugen
         settings.WriteStartDocument(True)

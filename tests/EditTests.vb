@@ -23,8 +23,8 @@ Public Class EditTests
             Assert.Equal("Printer upstairs", device.<Description>.Value)
             Assert.Equal("manual", device.<LastSeen>.Value)
 
-            Assert.Contains("add description successfully updated", net.Run("/add AA:BB:CC:DD:EE:FF Laser"))
-            Assert.Equal("Laser", Assert.Single(net.Saved()).<Description>.Value)
+            Assert.Contains("add description successfully updated", net.Run("/add AA:BB:CC:DD:EE:FF Laser Büro"))
+            Assert.Equal("Laser Büro", Assert.Single(net.Saved()).<Description>.Value)
         End Using
     End Sub
 
