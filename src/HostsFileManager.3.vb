@@ -20,8 +20,9 @@ Partial Module HostsFileManager
             Parallel.ForEach(ardata_file, Sub(mac)
 
                                               Try
-                                                  Dim p As New System.Net.NetworkInformation.Ping
-                                                  p.Send(mac.Ip, 5000)
+                                                  Using p As New System.Net.NetworkInformation.Ping
+                                                      p.Send(mac.Ip, 5000)
+                                                  End Using
                                               Catch
                                               End Try
 

@@ -646,13 +646,13 @@ Partial Module HostsFileManager
 
             Next
 
-            ' Array auf die gelesenen Einträge kürzen
-            ardataindex_network -= 1
-            ReDim Preserve ardata_network(ardataindex_network)
-
         Catch ex As Exception
             MsgBox(ex.ToString)
         End Try
+
+        ' Array auf die gelesenen Einträge kürzen, also after an error
+        ardataindex_network -= 1
+        ReDim Preserve ardata_network(ardataindex_network)
 
         If arguments.ShowOutput = True Then
             Console.SetCursorPosition(0, Console.CursorTop)
