@@ -1,49 +1,49 @@
 Partial Module HostsFileManager
 
     ''' <summary>
-    ''' Built from VENDORCOMPANY on the first call to GetCompany and reused afterwards.
+    ''' Built from MULTICAST_LIST on the first call to GetCompany and reused afterwards.
     ''' </summary>
-    Private vendor_codes() As String
+    Private multicast_lines() As String
 
     ''' <summary>
-    ''' A name ending in UNICAST gives VENDORPREFIX plus the name without its last 4 characters.
-    ''' Otherwise the first list line starting with the name is used, after VENDORUNKNOWN. No match
-    ''' gives [NOTHING].
+    ''' A name ending in BROADCAST_SUFFIX gives BROADCAST_PREFIX plus the name without
+    ''' BROADCAST_SUFFIX. Otherwise the first list line starting with the name is used, after
+    ''' MULTICAST_PREFIX. No match gives [NOTHING].
     ''' </summary>
     Private Function GetCompany(ByVal name As String) As String
 
         ' Herstellerliste einmalig aufbereiten
-        If vendor_codes Is Nothing Then
+        If multicast_lines Is Nothing Then
 
             ' Splits on CR only. The Trim below removes the leftover LF.
-            vendor_codes = VENDORCOMPANY.Split(New Char() {vbCr})
+            multicast_lines = MULTICAST_LIST.Split(New Char() {vbCr})
 
-            For i = 0 To vendor_codes.Count - 1
-                vendor_codes(i) = vendor_codes(i).Trim
+            For i = 0 To multicast_lines.Count - 1
+                multicast_lines(i) = multicast_lines(i).Trim
             Next
 
         End If
 
         ' Firma suchen
-        Dim company As String = [NOTHING]
+        Dim addressname As String = [NOTHING]
 
-        If name.EndsWith(UNICAST) = True Then
-            company = VENDORPREFIX & name.Remove(name.Length - 4)
+        If name.EndsWith(BROADCAST_SUFFIX) = True Then
+            addressname = BROADCAST_PREFIX & name.Remove(name.Length - BROADCAST_SUFFIX.Length)
         Else
-            For Each VendorCode As String In vendor_codes
-                If VendorCode.StartsWith(name) = True Then
-                    company = VENDORUNKNOWN & VendorCode.Replace(name, " ").TrimStart()
+            For Each line As String In multicast_lines
+                If line.StartsWith(name) = True Then
+                    addressname = MULTICAST_PREFIX & line.Replace(name, " ").TrimStart()
                     Exit For
                 End If
             Next
         End If
 
-        Return company
+        Return addressname
 
     End Function
 
     ''' <summary>
-    ''' Appends EMPTYSik once to every entry whose IP starts with CONNECTEDSik. The EndsWith check
+    ''' Appends APIPA_MARK once to every entry whose IP starts with APIPA_PREFIX. The EndsWith check
     ''' keeps saved descriptions from collecting the mark again on every run.
     ''' </summary>
     Private Sub EmptyOrder()
@@ -52,9 +52,9 @@ Partial Module HostsFileManager
         If ardata_file IsNot Nothing Then
 
             For i = 0 To ardata_file.Count - 1
-                If ardata_file(i).Ip.StartsWith(CONNECTEDSik) Then
-                    If ardata_file(i).Comment.EndsWith(EMPTYSik) = False Then
-                        ardata_file(i).Comment += EMPTYSik
+                If ardata_file(i).Ip.StartsWith(APIPA_PREFIX) Then
+                    If ardata_file(i).Comment.EndsWith(APIPA_MARK) = False Then
+                        ardata_file(i).Comment += APIPA_MARK
                     End If
                 End If
             Next
@@ -64,9 +64,9 @@ Partial Module HostsFileManager
         If ardata_network IsNot Nothing Then
 
             For i = 0 To ardata_network.Count - 1
-                If ardata_network(i).Ip.StartsWith(CONNECTEDSik) Then
-                    If ardata_network(i).Comment.EndsWith(EMPTYSik) = False Then
-                        ardata_network(i).Comment += EMPTYSik
+                If ardata_network(i).Ip.StartsWith(APIPA_PREFIX) Then
+                    If ardata_network(i).Comment.EndsWith(APIPA_MARK) = False Then
+                        ardata_network(i).Comment += APIPA_MARK
                     End If
                 End If
             Next

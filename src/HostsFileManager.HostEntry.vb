@@ -1,8 +1,8 @@
 Partial Module HostsFileManager
 
     ''' <summary>
-    ''' One device row. State holds the TIMESTAMP or ARDATA marker. IpValue is only a sort key and
-    ''' is not saved.
+    ''' One device row. State holds the ELEM_STATE or STATE_FOUND marker. IpValue is only a sort
+    ''' key and is not saved.
     ''' </summary>
     Friend Structure HostEntry
         Friend State As String

@@ -19,18 +19,18 @@ Partial Module HostsFileManager
             xmlorEx.Load(pcap_file)
 
             ' Knoten auswählen 
-            Dim elemlist As XmlNodeList = xmlorEx.DocumentElement.SelectNodes(ELEMENTSARDATA)
+            Dim elemlist As XmlNodeList = xmlorEx.DocumentElement.SelectNodes(ELEM_DEVICE)
 
             For Each k As XmlNode In elemlist
                 With ardata_file(ardataindex)
-                    .State = k.SelectSingleNode(TIMESTAMP).InnerText
+                    .State = k.SelectSingleNode(ELEM_STATE).InnerText
                     .Ip = k.SelectSingleNode(IP).InnerText
                     .IpValue = ConvertIPtoInt(.Ip)
                     .Mac = k.SelectSingleNode(MAC).InnerText
                     .HostName = k.SelectSingleNode(NAME).InnerText
                     .Comment = k.SelectSingleNode(DESCR).InnerText
-                    .LastSeen = k.SelectSingleNode(ADDED).InnerText
-                    .Kind = k.SelectSingleNode(STATUS).InnerText
+                    .LastSeen = k.SelectSingleNode(ELEM_LASTSEEN).InnerText
+                    .Kind = k.SelectSingleNode(ELEM_TYPE).InnerText
                 End With
                 ardataindex += 1
             Next

@@ -31,9 +31,9 @@ Partial Module HostsFileManager
 
         ' bekannte, nicht gefundene Elemente
         For i = 0 To ardata_file.Count - 1
-            ' ARDATA entries were already written as network entries. When ardata_network is
+            ' STATE_FOUND entries were already written as network entries. When ardata_network is
             ' Nothing, every saved entry without that mark is written.
-            If ardata_file(i).State <> ARDATA AndAlso ItemExists(ardata_network, ardata_file(i).Mac) = False Then
+            If ardata_file(i).State <> STATE_FOUND AndAlso ItemExists(ardata_network, ardata_file(i).Mac) = False Then
                 WriteArdata(ardata_file(i), settings)
             End If
         Next
@@ -51,13 +51,13 @@ Partial Module HostsFileManager
     ''' </summary>
     Private Sub WriteArdata(ByVal k As HostEntry, ByVal settings As XmlTextWriter)
 
-        settings.WriteStartElement(ELEM_PCAP)
+        settings.WriteStartElement(ELEM_DEVICE)
 
-        settings.WriteStartElement(TIMESTAMP)
+        settings.WriteStartElement(ELEM_STATE)
         settings.WriteString(k.State)
         settings.WriteEndElement()
 
-        settings.WriteStartElement(STATUS)
+        settings.WriteStartElement(ELEM_TYPE)
         settings.WriteString(k.Kind)
         settings.WriteEndElement()
 
@@ -77,7 +77,7 @@ Partial Module HostsFileManager
         settings.WriteString(k.Comment)
         settings.WriteEndElement()
 
-        settings.WriteStartElement(ADDED)
+        settings.WriteStartElement(ELEM_LASTSEEN)
         settings.WriteString(k.LastSeen)
         settings.WriteEndElement()
 

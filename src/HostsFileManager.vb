@@ -36,46 +36,45 @@ Partial Module HostsFileManager
 
     ' Elemente der Datendatei
     Private Const ELEM_ROOT As String = "Devices"
-    Private Const ELEM_PCAP As String = "Device"
-    Private Const ELEMENTSARDATA As String = ELEM_PCAP
-    Private Const TIMESTAMP As String = "State"
-    Private Const ARDATA As String = "Found"
-    Private Const STATUS As String = "Type"
+    Private Const ELEM_DEVICE As String = "Device"
+    Private Const ELEM_STATE As String = "State"
+    Private Const STATE_FOUND As String = "Found"
+    Private Const ELEM_TYPE As String = "Type"
     Private Const IP As String = "IP"
     Private Const MAC As String = "MAC"
     Private Const NAME As String = "HostName"
     Private Const DESCR As String = "Description"
-    Private Const ADDED As String = "LastSeen"
+    Private Const ELEM_LASTSEEN As String = "LastSeen"
     Private Const [NOTHING] As String = ""
 
     ' Tabellen
-    Private Const Company As String = "IP address"
-    Private Const DayTime As String = "Last IP"
-    Private Const DIVIDERMINI As String = "Type"
+    Private Const HEAD_IP As String = "IP address"
+    Private Const HEAD_LASTIP As String = "Last IP"
+    Private Const HEAD_TYPE As String = "Type"
 
     ' Arten und Typen aus arp -a
-    Private Const NETWORKCARD As String = "dynamic"
-    Private Const NETWORKCARD2 As String = "static"
+    Private Const KIND_DYNAMIC As String = "dynamic"
+    Private Const KIND_STATIC As String = "static"
     Private Const DYNAMIC As String = "dynamic"
     Private Const [STATIC] As String = "static"
 
     ' WMI
-    Private Const ARP_ENTRY As String = "Win32_NetworkAdapterConfiguration"
-    Private Const ARPENTRYVALID As String = "IPEnabled"
-    Private Const ARPENTRYIPADDRESS As String = "IPAddress"
-    Private Const ARPENTRYMACADDRESS As String = "MACAddress"
+    Private Const WMI_ADAPTERCONFIG As String = "Win32_NetworkAdapterConfiguration"
+    Private Const WMI_IPENABLED As String = "IPEnabled"
+    Private Const WMI_IPADDRESS As String = "IPAddress"
+    Private Const WMI_MACADDRESS As String = "MACAddress"
 
     ' GetCompany
-    Private Const UNICAST As String = ".255"
-    Private Const VENDORPREFIX As String = "Broadcast "
-    Private Const VENDORUNKNOWN As String = "Multicast "
-    Private Const VENDORCOMPANY As String = "224.0.0.1 All hosts" & vbCrLf & "224.0.0.22 IGMP" & vbCrLf & "224.0.0.251 mDNS" & vbCrLf & "224.0.0.252 LLMNR" & vbCrLf & "239.255.255.250 SSDP"
+    Private Const BROADCAST_SUFFIX As String = ".255"
+    Private Const BROADCAST_PREFIX As String = "Broadcast "
+    Private Const MULTICAST_PREFIX As String = "Multicast "
+    Private Const MULTICAST_LIST As String = "224.0.0.1 All hosts" & vbCrLf & "224.0.0.22 IGMP" & vbCrLf & "224.0.0.251 mDNS" & vbCrLf & "224.0.0.252 LLMNR" & vbCrLf & "239.255.255.250 SSDP"
 
     ' EmptyLines / EmptyOrder
-    Private Const CONNECTED As String = "02:"
-    Private Const EMPTY As String = " (linked)"
-    Private Const CONNECTEDSik As String = "169.254."
-    Private Const EMPTYSik As String = " (APIPA)"
+    Private Const LINKED_PREFIX As String = "02:"
+    Private Const LINKED_MARK As String = " (linked)"
+    Private Const APIPA_PREFIX As String = "169.254."
+    Private Const APIPA_MARK As String = " (APIPA)"
 
     <STAThread>
     Sub Main()
@@ -552,16 +551,16 @@ Partial Module HostsFileManager
     Private Sub ReadArp()
 
         ' Arp-Einträge über WMI
-        Dim objects As New Management.ManagementClass(ARP_ENTRY)
+        Dim objects As New Management.ManagementClass(WMI_ADAPTERCONFIG)
         Dim item As Management.ManagementObject
 
         For Each item In objects.GetInstances()
-            If item(ARPENTRYVALID) = True Then
+            If item(WMI_IPENABLED) = True Then
                 ' The property is a string array, and only its first address is used.
-                Dim ip As String = CType(item(ARPENTRYIPADDRESS), String())(0)
-                Dim mac As String = item(ARPENTRYMACADDRESS).ToString.ToUpper
+                Dim ip As String = CType(item(WMI_IPADDRESS), String())(0)
+                Dim mac As String = item(WMI_MACADDRESS).ToString.ToUpper
                 ardata_network(ardataindex_network) = CreateStructure(mac, ip, True)
-                ardata_network(ardataindex_network).Kind = NETWORKCARD
+                ardata_network(ardataindex_network).Kind = KIND_DYNAMIC
                 ardataindex_network += 1
             End If
         Next
@@ -628,12 +627,12 @@ Partial Module HostsFileManager
                     ' Compared case-insensitively under Option Compare Text. A static entry
                     ' without a saved description gets the result of GetCompany.
                     If split(2) = [STATIC] Then
-                        ardata_network(ardataindex_network).Kind = NETWORKCARD2
+                        ardata_network(ardataindex_network).Kind = KIND_STATIC
                         If ardata_network(ardataindex_network).Comment = [NOTHING] Then
                             ardata_network(ardataindex_network).Comment = GetCompany(ip)
                         End If
                     Else
-                        ardata_network(ardataindex_network).Kind = NETWORKCARD
+                        ardata_network(ardataindex_network).Kind = KIND_DYNAMIC
                     End If
 
                     ardataindex_network += 1
@@ -665,16 +664,16 @@ Partial Module HostsFileManager
     End Sub
 
     ''' <summary>
-    ''' Pairs each saved entry whose MAC starts with CONNECTED with another saved entry whose MAC
-    ''' ends with the same tail, and shares the description between them. The copy on the CONNECTED
-    ''' entry is marked with EMPTY.
+    ''' Pairs each saved entry whose MAC starts with LINKED_PREFIX with another saved entry whose
+    ''' MAC ends with the same tail, and shares the description between them. The copy on the
+    ''' linked entry is marked with LINKED_MARK.
     ''' </summary>
     Private Sub EmptyLines()
 
         Dim found_connected As Boolean = False
 
         For Each k In ardata_file
-            If k.Mac.StartsWith(CONNECTED) Then
+            If k.Mac.StartsWith(LINKED_PREFIX) Then
                 found_connected = True
                 Exit For
             End If
@@ -682,7 +681,7 @@ Partial Module HostsFileManager
 
         If found_connected = False Then
             For Each k In ardata_network
-                If k.Mac.StartsWith(CONNECTED) Then
+                If k.Mac.StartsWith(LINKED_PREFIX) Then
                     found_connected = True
                     Exit For
                 End If
@@ -690,14 +689,14 @@ Partial Module HostsFileManager
         End If
 
 
-        ' Nothing changes unless some saved or network MAC starts with CONNECTED. Only saved
+        ' Nothing changes unless some saved or network MAC starts with LINKED_PREFIX. Only saved
         ' entries are paired.
         If found_connected = True Then
 
             Dim found_noname As Boolean = False
 
             For i = 0 To ardata_file.Count - 1
-                If ardata_file(i).Mac.StartsWith(CONNECTED) Then
+                If ardata_file(i).Mac.StartsWith(LINKED_PREFIX) Then
 
                     ' Drops the first 9 characters. For a 17-character MAC this keeps the last
                     ' three octets, e.g. "DD:EE:FF".
@@ -710,14 +709,14 @@ Partial Module HostsFileManager
                             Dim t1 As String
                             Dim t2 As String
 
-                            ' The partner's own description wins. EMPTY is stripped from the
-                            ' partner and appended to the CONNECTED entry's copy.
+                            ' The partner's own description wins. LINKED_MARK is stripped from the
+                            ' partner and appended to the linked entry's copy.
                             If ardata_file(j).Comment <> [NOTHING] Then
 
                                 t1 = ardata_file(i).Comment
                                 t2 = ardata_file(j).Comment
-                                ardata_file(j).Comment = ardata_file(j).Comment.Replace(EMPTY, String.Empty).Trim
-                                ardata_file(i).Comment = ardata_file(j).Comment.Trim & EMPTY
+                                ardata_file(j).Comment = ardata_file(j).Comment.Replace(LINKED_MARK, String.Empty).Trim
+                                ardata_file(i).Comment = ardata_file(j).Comment.Trim & LINKED_MARK
 
                                 If found_noname = False Then
                                     ' Once True, it stays True within this branch.
@@ -726,8 +725,8 @@ Partial Module HostsFileManager
 
                             End If
 
-                            ' Stops at the first partner when something changed or the CONNECTED
-                            ' entry has no description. Otherwise the CONNECTED entry's
+                            ' Stops at the first partner when something changed or the linked
+                            ' entry has no description. Otherwise the linked entry's
                             ' description is copied back to the partner.
                             If found_noname = True OrElse ardata_file(i).Comment = [NOTHING] Then
                                 Exit For
@@ -735,19 +734,19 @@ Partial Module HostsFileManager
 
                             t1 = ardata_file(i).Comment
                             t2 = ardata_file(j).Comment
-                            ardata_file(j).Comment = ardata_file(i).Comment.Replace(EMPTY, String.Empty).Trim
-                            ardata_file(i).Comment = ardata_file(j).Comment & EMPTY
+                            ardata_file(j).Comment = ardata_file(i).Comment.Replace(LINKED_MARK, String.Empty).Trim
+                            ardata_file(i).Comment = ardata_file(j).Comment & LINKED_MARK
                             found_noname = (t1 <> ardata_file(i).Comment) OrElse (t2 <> ardata_file(j).Comment)
                             Exit For
                         End If
 
                     Next
 
-                    ' Every CONNECTED entry ends with EMPTY afterwards, even without a partner,
+                    ' Every linked entry ends with LINKED_MARK afterwards, even without a partner,
                     ' and adding it counts as a change.
-                    If ardata_file(i).Comment.EndsWith(EMPTY) = False Then
+                    If ardata_file(i).Comment.EndsWith(LINKED_MARK) = False Then
                         found_noname = True
-                        ardata_file(i).Comment += EMPTY
+                        ardata_file(i).Comment += LINKED_MARK
                     End If
 
                 End If
@@ -797,7 +796,7 @@ Partial Module HostsFileManager
 
     ''' <summary>
     ''' Builds an entry for a MAC seen in the network. A saved entry with the same MAC is marked
-    ''' ARDATA. That mark is how WriteConsoleFile and WriteArdata tell found entries from missing
+    ''' STATE_FOUND. That mark is how WriteConsoleFile and WriteArdata tell found entries from missing
     ''' ones. Host name, description and kind are taken over, though callers then overwrite Kind.
     ''' </summary>
     Private Function CreateStructure(ByVal mac As String, ByVal ip As String, ByVal localarp As Boolean) As HostEntry
@@ -806,7 +805,7 @@ Partial Module HostsFileManager
         Dim entry As HostEntry
 
         With entry
-            .State = TIMESTAMP
+            .State = ELEM_STATE
             .Mac = mac
             .Ip = ip
             .IpValue = ConvertIPtoInt(ip)
@@ -822,7 +821,7 @@ Partial Module HostsFileManager
         For i = 0 To ardataindex
             If ardata_file(i).Mac = mac Then
 
-                ardata_file(i).State = ARDATA
+                ardata_file(i).State = STATE_FOUND
                 entry.HostName = ardata_file(i).HostName
                 entry.Comment = ardata_file(i).Comment
                 entry.Kind = ardata_file(i).Kind
@@ -921,8 +920,8 @@ Partial Module HostsFileManager
                 Console.WriteLine()
 
                 ' Spaltenköpfe
-                arp_data.Ip = IIf(debug = True, Company, DayTime)
-                arp_data.Kind = DIVIDERMINI
+                arp_data.Ip = IIf(debug = True, HEAD_IP, HEAD_LASTIP)
+                arp_data.Kind = HEAD_TYPE
                 arp_data.Mac = "Mac address"
                 arp_data.HostName = "Host name"
                 arp_data.Comment = DESCR
@@ -962,8 +961,8 @@ Partial Module HostsFileManager
         If arguments.HideSuccess = False Then
             For Each k In ardata_network
 
-                If arguments.HideDynamic = False OrElse k.Kind <> NETWORKCARD Then
-                    If arguments.HideStatic = False OrElse k.Kind <> NETWORKCARD2 Then
+                If arguments.HideDynamic = False OrElse k.Kind <> KIND_DYNAMIC Then
+                    If arguments.HideStatic = False OrElse k.Kind <> KIND_STATIC Then
                         WriteConsole(k, True)
                     End If
                 End If
@@ -988,14 +987,14 @@ Partial Module HostsFileManager
             For Each k In ardata_file
 
                 ' nur Einträge, die im Netzwerk nicht gefunden wurden
-                If k.State <> ARDATA Then
+                If k.State <> STATE_FOUND Then
 
                     ' Set before the kind filters, so "No entries" appears only when every saved
                     ' entry was found, not when the filters hid the missing ones.
                     writetrennzeile = True
 
-                    If arguments.HideDynamic = False OrElse k.Kind <> NETWORKCARD Then
-                        If arguments.HideStatic = False OrElse k.Kind <> NETWORKCARD2 Then
+                    If arguments.HideDynamic = False OrElse k.Kind <> KIND_DYNAMIC Then
+                        If arguments.HideStatic = False OrElse k.Kind <> KIND_STATIC Then
                             writetrennzeile = True
                             WriteConsole(k, False)
                         End If
