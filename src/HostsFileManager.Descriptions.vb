@@ -1,7 +1,7 @@
 Partial Module HostsFileManager
 
     ''' <summary>
-    ''' Built from MULTICAST_LIST on the first call to GetCompany and reused afterwards.
+    ''' Built from MULTICAST_LIST on the first call to GetAddressName and reused afterwards.
     ''' </summary>
     Private multicast_lines() As String
 
@@ -10,7 +10,7 @@ Partial Module HostsFileManager
     ''' BROADCAST_SUFFIX. Otherwise the first list line starting with the name is used, after
     ''' MULTICAST_PREFIX. No match gives [NOTHING].
     ''' </summary>
-    Private Function GetCompany(ByVal name As String) As String
+    Private Function GetAddressName(ByVal name As String) As String
 
         ' Herstellerliste einmalig aufbereiten
         If multicast_lines Is Nothing Then
@@ -46,7 +46,7 @@ Partial Module HostsFileManager
     ''' Appends APIPA_MARK once to every entry whose IP starts with APIPA_PREFIX. The EndsWith check
     ''' keeps saved descriptions from collecting the mark again on every run.
     ''' </summary>
-    Private Sub EmptyOrder()
+    Private Sub MarkApipa()
 
         ' Kennzeichen an die Beschreibung anhängen
         If ardata_file IsNot Nothing Then

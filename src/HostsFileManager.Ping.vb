@@ -15,8 +15,8 @@ Partial Module HostsFileManager
                 Console.ForegroundColor = ConsoleColor.Green
             End If
 
-            ' Pings every saved entry in parallel so they show up in the ARP table that ReadArp
-            ' and ReadArpScan read next. Each ping waits up to 5000 ms, and failures are ignored.
+            ' Pings every saved entry in parallel so they show up in the ARP table that ReadArpScan
+            ' reads next. Each ping waits up to 5000 ms, and failures are ignored.
             Parallel.ForEach(ardata_file, Sub(mac)
 
                                               Try

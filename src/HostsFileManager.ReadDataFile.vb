@@ -5,7 +5,7 @@ Partial Module HostsFileManager
     ''' <summary>
     ''' Each node fills the next slot, and the count then becomes the last index. Example: 3 nodes
     ''' give 3, then 2, for an array of length 3. No nodes, or no file, give -1 and an empty
-    ''' array. A node missing a child throws, and ClearBuffer's Catch ends the run.
+    ''' array. A node missing a child throws, and Setup's Catch ends the run.
     ''' </summary>
     Private Sub ReadArdata()
 

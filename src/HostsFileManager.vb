@@ -18,7 +18,7 @@ Partial Module HostsFileManager
     Private ardata_file() As HostEntry = New HostEntry(5000) {}
     Private ardataindex As Integer = 0 ' letzter Index der Datensätze aus der Datei
     ''' <summary>
-    ''' Room for 1001 network entries. ardataindex_network counts entries while ReadArp and
+    ''' Room for 1001 network entries. ardataindex_network counts entries while ReadAdapters and
     ''' ReadArpScan fill the array, and becomes the last index once ReadArpScan trims it.
     ''' </summary>
     Private ardata_network() As HostEntry = New HostEntry(1000) {}
@@ -64,13 +64,13 @@ Partial Module HostsFileManager
     Private Const WMI_IPADDRESS As String = "IPAddress"
     Private Const WMI_MACADDRESS As String = "MACAddress"
 
-    ' GetCompany
+    ' GetAddressName
     Private Const BROADCAST_SUFFIX As String = ".255"
     Private Const BROADCAST_PREFIX As String = "Broadcast "
     Private Const MULTICAST_PREFIX As String = "Multicast "
     Private Const MULTICAST_LIST As String = "224.0.0.1 All hosts" & vbCrLf & "224.0.0.22 IGMP" & vbCrLf & "224.0.0.251 mDNS" & vbCrLf & "224.0.0.252 LLMNR" & vbCrLf & "239.255.255.250 SSDP"
 
-    ' EmptyLines / EmptyOrder
+    ' ShareLinkedDescriptions / MarkApipa
     Private Const LINKED_PREFIX As String = "02:"
     Private Const LINKED_MARK As String = " (linked)"
     Private Const APIPA_PREFIX As String = "169.254."
@@ -80,7 +80,7 @@ Partial Module HostsFileManager
     Sub Main()
 
         ' Default Werte und Argumente einlesen
-        ClearBuffer()
+        Setup()
 
         ' showgui is False after help, after conflicting switches, and after /ADD or /REM. Then
         ' nothing is pinged or scanned, and only the saved list is rewritten.
@@ -90,17 +90,17 @@ Partial Module HostsFileManager
             Ping()
 
             ' Arp-Einträge
-            ReadArp()
+            ReadAdapters()
 
             ' Arp-Einträge im Netzwerk
             ReadArpScan()
 
             ' Beschreibungen abgleichen
-            EmptyLines()
+            ShareLinkedDescriptions()
 
-            ' EmptyLines and EmptyOrder must run before WriteArdata so the adjusted descriptions
-            ' are saved.
-            EmptyOrder()
+            ' ShareLinkedDescriptions and MarkApipa must run before WriteArdata so the adjusted
+            ' descriptions are saved.
+            MarkApipa()
 
         Else
             ' With Nothing here, WriteArdata skips the network section, and ItemExists returns
@@ -115,16 +115,16 @@ Partial Module HostsFileManager
         If showconsole = True Then
             ' Order: title of the found table, its rows (sorted by IP), title of the missing
             ' table, then its rows.
-            ShowArpConsole(True)
+            WriteTableHead(True)
             WriteConsole()
-            ShowArpConsole(False)
+            WriteTableHead(False)
             WriteConsoleFile()
 
             Console.WriteLine(String.Empty)
         End If
 
         ' Runs in every mode, so the original console color is always restored.
-        OtherInfo()
+        EndRun()
 
     End Sub
 
@@ -135,7 +135,7 @@ Partial Module HostsFileManager
     ''' loads the result. /REM and /ADD only edit ardata_file and leave early. The outer Catch
     ''' prints any other exception and ends the run with exit code 1.
     ''' </summary>
-    Private Sub ClearBuffer()
+    Private Sub Setup()
 
         Try
 
@@ -209,7 +209,7 @@ Partial Module HostsFileManager
             If arguments.DeleteRequested = True Then
                 If IO.File.Exists(pcap_file) = True Then
                     ' Asks first unless /SILENT is given.
-                    If (arguments.Force = True) OrElse (SetText("Really delete the data file ") = True) Then
+                    If (arguments.Force = True) OrElse (AskYesNo("Really delete the data file ") = True) Then
                         IO.File.Delete(pcap_file)
                         WriteColorText(pcap_file & " successfully deleted", ConsoleColor.Green, True, True)
                     Else
@@ -224,7 +224,7 @@ Partial Module HostsFileManager
             If arguments.RestoreRequested = True Then
                 If IO.File.Exists(pcap_file_bac) = True Then
                     If IO.File.Exists(pcap_file) = True Then
-                        If (arguments.Force = True) OrElse (SetText("Really overwrite the data file ") = True) Then
+                        If (arguments.Force = True) OrElse (AskYesNo("Really overwrite the data file ") = True) Then
                             IO.File.Copy(pcap_file_bac, pcap_file, True)
                             WriteColorText("Data file restored", ConsoleColor.Green, True, True)
                         Else
@@ -548,7 +548,7 @@ Partial Module HostsFileManager
     ''' first, so ReadArpScan skips their MACs and they keep this computer's host name. No Try here,
     ''' so a WMI error ends Main.
     ''' </summary>
-    Private Sub ReadArp()
+    Private Sub ReadAdapters()
 
         ' Arp-Einträge über WMI
         Dim objects As New Management.ManagementClass(WMI_ADAPTERCONFIG)
@@ -559,7 +559,7 @@ Partial Module HostsFileManager
                 ' The property is a string array, and only its first address is used.
                 Dim ip As String = CType(item(WMI_IPADDRESS), String())(0)
                 Dim mac As String = item(WMI_MACADDRESS).ToString.ToUpper
-                ardata_network(ardataindex_network) = CreateStructure(mac, ip, True)
+                ardata_network(ardataindex_network) = CreateEntry(mac, ip, True)
                 ardata_network(ardataindex_network).Kind = KIND_DYNAMIC
                 ardataindex_network += 1
             End If
@@ -622,14 +622,14 @@ Partial Module HostsFileManager
                 ' Mac schon vorhanden?
                 If ItemExists(ardata_network, mac) = False Then
 
-                    ardata_network(ardataindex_network) = CreateStructure(mac, ip, False)
+                    ardata_network(ardataindex_network) = CreateEntry(mac, ip, False)
 
                     ' Compared case-insensitively under Option Compare Text. A static entry
-                    ' without a saved description gets the result of GetCompany.
+                    ' without a saved description gets the result of GetAddressName.
                     If split(2) = [STATIC] Then
                         ardata_network(ardataindex_network).Kind = KIND_STATIC
                         If ardata_network(ardataindex_network).Comment = [NOTHING] Then
-                            ardata_network(ardataindex_network).Comment = GetCompany(ip)
+                            ardata_network(ardataindex_network).Comment = GetAddressName(ip)
                         End If
                     Else
                         ardata_network(ardataindex_network).Kind = KIND_DYNAMIC
@@ -668,7 +668,7 @@ Partial Module HostsFileManager
     ''' MAC ends with the same tail, and shares the description between them. The copy on the
     ''' linked entry is marked with LINKED_MARK.
     ''' </summary>
-    Private Sub EmptyLines()
+    Private Sub ShareLinkedDescriptions()
 
         Dim found_connected As Boolean = False
 
@@ -799,7 +799,7 @@ Partial Module HostsFileManager
     ''' STATE_FOUND. That mark is how WriteConsoleFile and WriteArdata tell found entries from missing
     ''' ones. Host name, description and kind are taken over, though callers then overwrite Kind.
     ''' </summary>
-    Private Function CreateStructure(ByVal mac As String, ByVal ip As String, ByVal localarp As Boolean) As HostEntry
+    Private Function CreateEntry(ByVal mac As String, ByVal ip As String, ByVal localarp As Boolean) As HostEntry
 
         Dim found As Boolean = False
         Dim entry As HostEntry
@@ -874,7 +874,7 @@ Partial Module HostsFileManager
 
     End Function
 
-    Private Sub OtherInfo()
+    Private Sub EndRun()
 
         ' The pause happens only with /PAUSE and without /SILENT.
         If arguments.ShowOutput = True AndAlso arguments.PauseAtEnd = True Then
@@ -893,7 +893,7 @@ Partial Module HostsFileManager
     ''' debug True is the green "Added" table, which has no last-seen column. False is the yellow
     ''' "Missing" table. /NOWRITEUNRESOLVED hides only the first and /NOWRITEFIXED only the second.
     ''' </summary>
-    Private Sub ShowArpConsole(ByVal debug As Boolean)
+    Private Sub WriteTableHead(ByVal debug As Boolean)
 
         If arguments.HideSuccess = False OrElse debug = False Then
             If arguments.HideFailure = False OrElse debug = True Then
@@ -973,7 +973,7 @@ Partial Module HostsFileManager
     End Sub
 
     ''' <summary>
-    ''' Lists only saved entries that CreateStructure did not mark as found.
+    ''' Lists only saved entries that CreateEntry did not mark as found.
     ''' </summary>
     Private Sub WriteConsoleFile()
 
@@ -1063,7 +1063,7 @@ Partial Module HostsFileManager
     ''' <summary>
     ''' Loops until Y (True) or N (False). Enter is ignored, and any other key is erased.
     ''' </summary>
-    Private Function SetText(ByVal name As String) As Boolean
+    Private Function AskYesNo(ByVal name As String) As Boolean
 
         Dim validatenext As Boolean = False
 
