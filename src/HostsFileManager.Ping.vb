@@ -17,11 +17,11 @@ Partial Module HostsFileManager
 
             ' Pings every saved entry in parallel so they show up in the ARP table that ReadArpScan
             ' reads next. Each ping waits up to 5000 ms, and failures are ignored.
-            Parallel.ForEach(ardata_file, Sub(mac)
+            Parallel.ForEach(ardata_file, Sub(entry)
 
                                               Try
                                                   Using p As New System.Net.NetworkInformation.Ping
-                                                      p.Send(mac.Ip, 5000)
+                                                      p.Send(entry.Ip, 5000)
                                                   End Using
                                               Catch
                                               End Try

@@ -13,13 +13,13 @@ Partial Module HostsFileManager
         If IO.File.Exists(pcap_file) = True Then
 
             My.Computer.FileSystem.ReadAllText(pcap_file)
-            Dim xmlorEx As New XmlDocument
+            Dim xmldoc As New XmlDocument
             ' Without a resolver, no external DTDs or entities are fetched while loading.
-            xmlorEx.XmlResolver = Nothing
-            xmlorEx.Load(pcap_file)
+            xmldoc.XmlResolver = Nothing
+            xmldoc.Load(pcap_file)
 
             ' Knoten auswählen 
-            Dim elemlist As XmlNodeList = xmlorEx.DocumentElement.SelectNodes(ELEM_DEVICE)
+            Dim elemlist As XmlNodeList = xmldoc.DocumentElement.SelectNodes(ELEM_DEVICE)
 
             For Each k As XmlNode In elemlist
                 With ardata_file(ardataindex)

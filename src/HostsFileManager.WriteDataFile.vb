@@ -12,19 +12,19 @@ Partial Module HostsFileManager
     Private Sub WriteArdata()
 
         ' Opening the writer truncates the file at once.
-        Dim settings As New XmlTextWriter(pcap_file, Encoding.UTF8)
+        Dim writer As New XmlTextWriter(pcap_file, Encoding.UTF8)
 
         ' XML Dokument erzeugen
-        settings.WriteStartDocument(True)
-        settings.Formatting = Formatting.Indented
-        settings.Indentation = 2
-        settings.WriteStartElement(ELEM_ROOT)
+        writer.WriteStartDocument(True)
+        writer.Formatting = Formatting.Indented
+        writer.Indentation = 2
+        writer.WriteStartElement(ELEM_ROOT)
 
         If ardata_network IsNot Nothing Then
 
             ' Netzwerkkomponenten immer rein
             For i = 0 To ardata_network.Count - 1
-                WriteArdata(ardata_network(i), settings)
+                WriteArdata(ardata_network(i), writer)
             Next
 
         End If
@@ -34,14 +34,14 @@ Partial Module HostsFileManager
             ' STATE_FOUND entries were already written as network entries. When ardata_network is
             ' Nothing, every saved entry without that mark is written.
             If ardata_file(i).State <> STATE_FOUND AndAlso ItemExists(ardata_network, ardata_file(i).Mac) = False Then
-                WriteArdata(ardata_file(i), settings)
+                WriteArdata(ardata_file(i), writer)
             End If
         Next
 
         ' XML Dokument vollständig
-        settings.WriteEndElement()
-        settings.WriteEndDocument()
-        settings.Close()
+        writer.WriteEndElement()
+        writer.WriteEndDocument()
+        writer.Close()
 
     End Sub
 
@@ -49,39 +49,39 @@ Partial Module HostsFileManager
     ''' ReadArdata selects child nodes by name, so the element order here does not matter for
     ''' reading.
     ''' </summary>
-    Private Sub WriteArdata(ByVal k As HostEntry, ByVal settings As XmlTextWriter)
+    Private Sub WriteArdata(ByVal k As HostEntry, ByVal writer As XmlTextWriter)
 
-        settings.WriteStartElement(ELEM_DEVICE)
+        writer.WriteStartElement(ELEM_DEVICE)
 
-        settings.WriteStartElement(ELEM_STATE)
-        settings.WriteString(k.State)
-        settings.WriteEndElement()
+        writer.WriteStartElement(ELEM_STATE)
+        writer.WriteString(k.State)
+        writer.WriteEndElement()
 
-        settings.WriteStartElement(ELEM_TYPE)
-        settings.WriteString(k.Kind)
-        settings.WriteEndElement()
+        writer.WriteStartElement(ELEM_TYPE)
+        writer.WriteString(k.Kind)
+        writer.WriteEndElement()
 
-        settings.WriteStartElement(IP)
-        settings.WriteString(k.Ip)
-        settings.WriteEndElement()
+        writer.WriteStartElement(IP)
+        writer.WriteString(k.Ip)
+        writer.WriteEndElement()
 
-        settings.WriteStartElement(MAC)
-        settings.WriteString(k.Mac)
-        settings.WriteEndElement()
+        writer.WriteStartElement(MAC)
+        writer.WriteString(k.Mac)
+        writer.WriteEndElement()
 
-        settings.WriteStartElement(NAME)
-        settings.WriteString(k.HostName)
-        settings.WriteEndElement()
+        writer.WriteStartElement(NAME)
+        writer.WriteString(k.HostName)
+        writer.WriteEndElement()
 
-        settings.WriteStartElement(DESCR)
-        settings.WriteString(k.Comment)
-        settings.WriteEndElement()
+        writer.WriteStartElement(DESCR)
+        writer.WriteString(k.Comment)
+        writer.WriteEndElement()
 
-        settings.WriteStartElement(ELEM_LASTSEEN)
-        settings.WriteString(k.LastSeen)
-        settings.WriteEndElement()
+        writer.WriteStartElement(ELEM_LASTSEEN)
+        writer.WriteString(k.LastSeen)
+        writer.WriteEndElement()
 
-        settings.WriteEndElement()
+        writer.WriteEndElement()
 
     End Sub
 

@@ -25,7 +25,7 @@ Partial Module HostsFileManager
     Private ardataindex_network As Integer = 0 ' Anzahl der Arp-Einträge im Netzwerk
     Private pcap_file As String
     Private pcap_file_bac As String
-    Private showgui As Boolean = True
+    Private runscan As Boolean = True
     Private showconsole As Boolean = True
     Private oldconsolecolor As System.ConsoleColor
     ''' <summary>
@@ -82,9 +82,9 @@ Partial Module HostsFileManager
         ' Default Werte und Argumente einlesen
         Setup()
 
-        ' showgui is False after help, after conflicting switches, and after /ADD or /REM. Then
+        ' runscan is False after help, after conflicting switches, and after /ADD or /REM. Then
         ' nothing is pinged or scanned, and only the saved list is rewritten.
-        If showgui = True Then
+        If runscan = True Then
 
             ' Bekannte Geräte anpingen
             Ping()
@@ -175,20 +175,20 @@ Partial Module HostsFileManager
                 ' file is still rewritten.
                 If arguments.HideSuccess = True AndAlso arguments.HideFailure = True Then
                     WriteColorText("/nowriteunresolved /nowritefixed schließen sich aus!", System.ConsoleColor.Yellow, True, True)
-                    showgui = False
+                    runscan = False
                     showconsole = False
                 End If
 
                 If arguments.HideDynamic = True AndAlso arguments.HideStatic = True Then
                     WriteColorText("/nowritedynamic /nowritestatic schließen sich aus!", System.ConsoleColor.Yellow, True, True)
-                    showgui = False
+                    runscan = False
                     showconsole = False
                 End If
 
                 ' Hilfe anzeigen
                 If arguments.ShowHelp = True Then
                     WriteHelp()
-                    showgui = False
+                    runscan = False
                     showconsole = False
                 End If
 
@@ -272,7 +272,7 @@ Partial Module HostsFileManager
 
                 ' /REM never scans or shows tables. Only the edited list is written by Main.
                 showconsole = False
-                showgui = False
+                runscan = False
                 Dim eingabe As Boolean = False
 
                 Try
@@ -334,7 +334,7 @@ Partial Module HostsFileManager
                 ' Fehler ausgegeben, Programm beenden
                 If eingabe Then
                     showconsole = False
-                    showgui = False
+                    runscan = False
                 End If
 
                 ' Skips the /ADD block, so "/REM" and "/ADD" together only remove.
@@ -346,7 +346,7 @@ Partial Module HostsFileManager
             If arguments.AddRequested = True Then
 
                 showconsole = False
-                showgui = False
+                runscan = False
                 Dim eingabe As Boolean = False
 
                 Try
@@ -584,8 +584,8 @@ Partial Module HostsFileManager
             Using proc As New Process
                 proc.StartInfo = ps
                 proc.Start()
-                Dim err As IO.StreamReader = proc.StandardOutput
-                output.Append(err.ReadToEnd)
+                Dim reader As IO.StreamReader = proc.StandardOutput
+                output.Append(reader.ReadToEnd)
                 While proc.HasExited = False
                     Threading.Thread.Sleep(100)
                 End While
@@ -670,19 +670,19 @@ Partial Module HostsFileManager
     ''' </summary>
     Private Sub ShareLinkedDescriptions()
 
-        Dim found_connected As Boolean = False
+        Dim found_linked As Boolean = False
 
         For Each k In ardata_file
             If k.Mac.StartsWith(LINKED_PREFIX) Then
-                found_connected = True
+                found_linked = True
                 Exit For
             End If
         Next
 
-        If found_connected = False Then
+        If found_linked = False Then
             For Each k In ardata_network
                 If k.Mac.StartsWith(LINKED_PREFIX) Then
-                    found_connected = True
+                    found_linked = True
                     Exit For
                 End If
             Next
@@ -691,9 +691,9 @@ Partial Module HostsFileManager
 
         ' Nothing changes unless some saved or network MAC starts with LINKED_PREFIX. Only saved
         ' entries are paired.
-        If found_connected = True Then
+        If found_linked = True Then
 
-            Dim found_noname As Boolean = False
+            Dim changed As Boolean = False
 
             For i = 0 To ardata_file.Count - 1
                 If ardata_file(i).Mac.StartsWith(LINKED_PREFIX) Then
@@ -718,9 +718,9 @@ Partial Module HostsFileManager
                                 ardata_file(j).Comment = ardata_file(j).Comment.Replace(LINKED_MARK, String.Empty).Trim
                                 ardata_file(i).Comment = ardata_file(j).Comment.Trim & LINKED_MARK
 
-                                If found_noname = False Then
+                                If changed = False Then
                                     ' Once True, it stays True within this branch.
-                                    found_noname = (t1 <> ardata_file(i).Comment) OrElse (t2 <> ardata_file(j).Comment)
+                                    changed = (t1 <> ardata_file(i).Comment) OrElse (t2 <> ardata_file(j).Comment)
                                 End If
 
                             End If
@@ -728,7 +728,7 @@ Partial Module HostsFileManager
                             ' Stops at the first partner when something changed or the linked
                             ' entry has no description. Otherwise the linked entry's
                             ' description is copied back to the partner.
-                            If found_noname = True OrElse ardata_file(i).Comment = [NOTHING] Then
+                            If changed = True OrElse ardata_file(i).Comment = [NOTHING] Then
                                 Exit For
                             End If
 
@@ -736,7 +736,7 @@ Partial Module HostsFileManager
                             t2 = ardata_file(j).Comment
                             ardata_file(j).Comment = ardata_file(i).Comment.Replace(LINKED_MARK, String.Empty).Trim
                             ardata_file(i).Comment = ardata_file(j).Comment & LINKED_MARK
-                            found_noname = (t1 <> ardata_file(i).Comment) OrElse (t2 <> ardata_file(j).Comment)
+                            changed = (t1 <> ardata_file(i).Comment) OrElse (t2 <> ardata_file(j).Comment)
                             Exit For
                         End If
 
@@ -745,7 +745,7 @@ Partial Module HostsFileManager
                     ' Every linked entry ends with LINKED_MARK afterwards, even without a partner,
                     ' and adding it counts as a change.
                     If ardata_file(i).Comment.EndsWith(LINKED_MARK) = False Then
-                        found_noname = True
+                        changed = True
                         ardata_file(i).Comment += LINKED_MARK
                     End If
 
@@ -753,7 +753,7 @@ Partial Module HostsFileManager
             Next
 
             ' Beschreibungen in die Netzwerkeinträge übernehmen
-            If found_noname = True Then
+            If changed = True Then
 
                 ' Network entries are what WriteArdata saves for found MACs, so they need the
                 ' changed descriptions too.
@@ -890,17 +890,17 @@ Partial Module HostsFileManager
 #Region "Console"
 
     ''' <summary>
-    ''' debug True is the green "Added" table, which has no last-seen column. False is the yellow
+    ''' found True is the green "Added" table, which has no last-seen column. False is the yellow
     ''' "Missing" table. /NOWRITEUNRESOLVED hides only the first and /NOWRITEFIXED only the second.
     ''' </summary>
-    Private Sub WriteTableHead(ByVal debug As Boolean)
+    Private Sub WriteTableHead(ByVal found As Boolean)
 
-        If arguments.HideSuccess = False OrElse debug = False Then
-            If arguments.HideFailure = False OrElse debug = True Then
+        If arguments.HideSuccess = False OrElse found = False Then
+            If arguments.HideFailure = False OrElse found = True Then
 
                 Dim arp_data As New HostEntry
 
-                If debug = True Then
+                If found = True Then
                     Console.ForegroundColor = ConsoleColor.Green
                 Else
                     Console.ForegroundColor = ConsoleColor.Yellow
@@ -908,7 +908,7 @@ Partial Module HostsFileManager
                 Console.WriteLine()
 
                 ' Kopfzeile
-                arp_data.Ip = IIf(debug = True, "Added", "Missing")
+                arp_data.Ip = IIf(found = True, "Added", "Missing")
                 arp_data.Kind = " "
                 arp_data.Mac = " "
                 arp_data.HostName = " "
@@ -920,12 +920,12 @@ Partial Module HostsFileManager
                 Console.WriteLine()
 
                 ' Spaltenköpfe
-                arp_data.Ip = IIf(debug = True, HEAD_IP, HEAD_LASTIP)
+                arp_data.Ip = IIf(found = True, HEAD_IP, HEAD_LASTIP)
                 arp_data.Kind = HEAD_TYPE
                 arp_data.Mac = "Mac address"
                 arp_data.HostName = "Host name"
                 arp_data.Comment = DESCR
-                arp_data.LastSeen = IIf(debug = True, " ", "Last seen")
+                arp_data.LastSeen = IIf(found = True, " ", "Last seen")
 
                 ' Spaltenköpfe schreiben
                 WriteConsole(arp_data, False)
@@ -936,10 +936,10 @@ Partial Module HostsFileManager
                 arp_data.Mac = divider
                 arp_data.HostName = divider
                 arp_data.Comment = divider
-                arp_data.LastSeen = IIf(debug = True, " ", divider)
+                arp_data.LastSeen = IIf(found = True, " ", divider)
 
                 ' Trennzeile schreiben
-                WriteConsole(arp_data, debug)
+                WriteConsole(arp_data, found)
 
                 ' Reset
                 Console.ForegroundColor = ConsoleColor.White
@@ -982,7 +982,7 @@ Partial Module HostsFileManager
 
         If arguments.HideFailure = False Then
 
-            Dim writetrennzeile As Boolean = False
+            Dim anymissing As Boolean = False
 
             For Each k In ardata_file
 
@@ -991,11 +991,11 @@ Partial Module HostsFileManager
 
                     ' Set before the kind filters, so "No entries" appears only when every saved
                     ' entry was found, not when the filters hid the missing ones.
-                    writetrennzeile = True
+                    anymissing = True
 
                     If arguments.HideDynamic = False OrElse k.Kind <> KIND_DYNAMIC Then
                         If arguments.HideStatic = False OrElse k.Kind <> KIND_STATIC Then
-                            writetrennzeile = True
+                            anymissing = True
                             WriteConsole(k, False)
                         End If
                     End If
@@ -1003,7 +1003,7 @@ Partial Module HostsFileManager
                 End If
             Next
 
-            If writetrennzeile = False Then
+            If anymissing = False Then
                 WriteConsole(New HostEntry With {.Ip = "No entries", .Mac = " ", .HostName = " ", .Comment = " "}, True)
             End If
 
@@ -1012,10 +1012,10 @@ Partial Module HostsFileManager
     End Sub
 
     ''' <summary>
-    ''' Column widths are 15, 7, 17, 15, 64 and 19. Rows with debug True leave out the last-seen
-    ''' column.
+    ''' Column widths are 15, 7, 17, 15, 64 and 19. Rows with nolastseen True leave out the
+    ''' last-seen column.
     ''' </summary>
-    Private Sub WriteConsole(ByVal k As HostEntry, ByVal debug As Boolean)
+    Private Sub WriteConsole(ByVal k As HostEntry, ByVal nolastseen As Boolean)
 
         Dim ip As String = CutFill(k.Ip, 15) & " "
         Dim kind As String = CutFill(k.Kind, 7) & " "
@@ -1024,7 +1024,7 @@ Partial Module HostsFileManager
         Dim comment As String = CutFill(k.Comment, 64) & " "
         Dim lastseen As String = CutFill(k.LastSeen, 19)
 
-        If debug = True Then
+        If nolastseen = True Then
             Console.WriteLine(ip & kind & mac & hostname & comment)
         Else
             Console.WriteLine(ip & kind & mac & hostname & comment & lastseen)
