@@ -12,7 +12,6 @@ Partial Module HostsFileManager
         ' Datei Pcap_New_Komplett.xml lesen 
         If IO.File.Exists(pcap_file) = True Then
 
-            My.Computer.FileSystem.ReadAllText(pcap_file)
             Dim xmldoc As New XmlDocument
             ' Without a resolver, no external DTDs or entities are fetched while loading.
             xmldoc.XmlResolver = Nothing

@@ -454,7 +454,7 @@ Partial Module HostsFileManager
     Private Sub StartingArguments()
 
         ' Command() returns the arguments without the program name.
-        cmdlinearguments = Command().ToString.Trim()
+        cmdlinearguments = Command().Trim()
         If debugarguments <> String.Empty Then
             cmdlinearguments = debugarguments
         End If
@@ -781,8 +781,7 @@ Partial Module HostsFileManager
         Dim found As Boolean = False
 
         If arr IsNot Nothing Then
-            Dim count As Integer = arr.Count - 1
-            For i = 0 To count
+            For i = 0 To arr.Count - 1
                 If key = arr(i).Mac Then
                     found = True
                     Exit For
